@@ -115,9 +115,12 @@ Friend Class ClientApplication
 
 
             Dim permissions As PermissionSet = Nothing
-            If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
-                permissions = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
-            End If
+            Try
+                If AppDomain.CurrentDomain.ApplicationTrust IsNot Nothing AndAlso AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet IsNot Nothing Then
+                    permissions = AppDomain.CurrentDomain.ApplicationTrust.DefaultGrantSet.PermissionSet
+                End If
+            Catch ex As NotImplementedException ' Mono has no ApplicationTrust
+            End Try
             If permissions Is Nothing Then
                 permissions = New PermissionSet(PermissionState.Unrestricted)
             End If
