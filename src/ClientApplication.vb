@@ -109,7 +109,7 @@ Friend Class ClientApplication
             If String.IsNullOrEmpty(setup.ConfigurationFile) Then
                 setup.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory
             Else
-                setup.ApplicationBase = Path.GetDirectoryName(setup.ConfigurationFile)
+                setup.ApplicationBase = AssemblyResolutionTools.BasePath
             End If
             setup.ShadowCopyFiles = Boolean.FalseString
 
