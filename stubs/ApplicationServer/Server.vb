@@ -26,9 +26,9 @@ Module Server
             Dim writer As New BinaryWriter(stream)
             Dim name = reader.ReadString()
             Dim filePath = Path.Combine(folder, name & ".exe")
-            If Not File.Exists(filePath) Then filePath = Path.Combine(folder, name & ".dll")
-            writer.Write(File.Exists(filePath))
-            If Not File.Exists(filePath) Then
+            Dim found = File.Exists(filePath)
+            writer.Write(found)
+            If Not found Then
                 Console.WriteLine("{0}: not found", name)
                 Return
             End If
