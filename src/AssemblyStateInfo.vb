@@ -101,9 +101,9 @@ Friend Class AssemblyStateInfo
         ' The Assembly setter fills names and versions, plus file details when Location is set.
         Me.Assembly = asm
 
-        ' Assemblies without a Location (loaded from bytes) take file details from the provider.
-        ' Here infoProvider must not be Nothing, and Provider is stored only in this branch.
-        If String.IsNullOrEmpty(asm.Location) Then
+        ' Assemblies without a Location (loaded from bytes) take file details from the provider,
+        ' when there is one. Provider is stored only in this branch.
+        If String.IsNullOrEmpty(asm.Location) AndAlso infoProvider IsNot Nothing Then
             FileVersion = AssemblyVersion
             FileName = infoProvider.FileName
             FileSize = infoProvider.FileSize

@@ -171,6 +171,8 @@ Friend Class ClientApplication
             Try
                 If DomainData.TempConfigFile IsNot Nothing Then
                     File.Delete(DomainData.TempConfigFile)
+                    ' The empty file whose name GetTempFileName reserved for it.
+                    File.Delete(Path.ChangeExtension(DomainData.TempConfigFile, Nothing))
                 End If
             Catch ex As Exception
             End Try

@@ -168,7 +168,7 @@ Friend Class AssemblyResolutionTools
         fullTypeName = fullTypeName.Trim
         Dim pos As Integer = fullTypeName.IndexOf(","c)
         If pos = -1 Then
-            Return fullTypeName
+            Return String.Empty
         Else
             Return AssemblyResolutionTools.GetTypeName(fullTypeName.Substring(pos + 1).Trim)
         End If
