@@ -1,3 +1,7 @@
+' The splash's WinForms thread under Mono has been seen to die when tests ran beside it, leaving
+' InitializeUI waiting; the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class SplashTests
 
     <Fact>
