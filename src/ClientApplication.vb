@@ -53,21 +53,21 @@ Friend Class ClientApplication
                     End Try
                 End If
 
-                Dim select1 = False
+                Dim selectCandidate = False
 
                 If selectedFile Is Nothing Then
-                    select1 = True
+                    selectCandidate = True
                 ElseIf selectedVersion Is Nothing AndAlso candidateVersion IsNot Nothing Then
-                    select1 = True
+                    selectCandidate = True
                 ElseIf selectedVersion IsNot Nothing AndAlso candidateVersion IsNot Nothing Then
                     If candidateVersion > selectedVersion Then
-                        select1 = True
+                        selectCandidate = True
                     ElseIf candidateVersion = selectedVersion AndAlso candidateFile.LastWriteTimeUtc > selectedFile.LastWriteTimeUtc Then
-                        select1 = True
+                        selectCandidate = True
                     End If
                 End If
 
-                If select1 Then
+                If selectCandidate Then
                     selectedFile = candidateFile
                     selectedVersion = candidateVersion
                 End If
