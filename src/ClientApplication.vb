@@ -149,7 +149,7 @@ Friend Class ClientApplication
             If startupTypeName Is Nothing Then
                 newDomain.ExecuteAssembly(mainAssemblyFileName, DirectCast(Nothing, Evidence))
             Else
-                newDomain.ExecuteAssembly(mainAssemblyFileName, DirectCast(Nothing, Evidence), New String() {startupTypeName})
+                newDomain.ExecuteAssembly(mainAssemblyFileName, Nothing, New String() {startupTypeName})
             End If
         Catch ex As Exception
             If info IsNot Nothing Then
